@@ -1,0 +1,48 @@
+Imports System.ServiceProcess
+
+Public Class BExPrecServiceChecker
+
+    Private Shared pWindowsServiceMulti As String = "SAP BW Precalculation Service Multi Instance"
+    Private Shared pWindowsService As String = "SAP BW Precalculation Service"
+    Private Shared pConsoleServiceMulti As String = "BExPrecConsoleDispatcher"
+    Private Shared pConsoleService As String = "BExPrecConsoleWrapper"
+    Private Shared pWorker As String = "BExPrecalcWorker"
+
+    ''' <summary>
+    ''' Stops only the multi-instance Windows service, and only when it reports Running. The
+    ''' three console and worker processes are then killed by name, whether or not the service
+    ''' stopped.
+    ''' </summary>
+    Public Shared Sub CheckAndStopServices()
+        Dim lSvc As New ServiceController(pWindowsServiceMulti)
+        If lSvc.Status = ServiceControllerStatus.Running Then
+            lSvc.Stop()
+        End If
+        KillProcess(pConsoleServiceMulti)
+        KillProcess(pWorker)
+        KillProcess(pConsoleService)
+    End Sub
+
+    ''' <summary>
+    ''' Returns True only for Stopped. Any other status falls through to the Boolean default of
+    ''' False.
+    ''' </summary>
+    Private Shared Function CheckServiceStopped(ByVal iServiceName As String) As Boolean
+        If CObj(New ServiceController(iServiceName)).Status = ServiceControllerStatus.Stopped Then
+            Return True
+        End If
+    End Function
+
+    Private Shared Sub KillProcess(ByVal iProcessName As String)
+        Try
+            For Each lProc As System.Diagnostics.Process In System.Diagnostics.Process.GetProcessesByName(iProcessName)
+                ' The current process is skipped, so a process that shares one of these names
+                ' does not kill itself.
+                If lProc.Id <> System.Diagnostics.Process.GetCurrentProcess.Id Then lProc.Kill()
+            Next
+        Catch ex As Exception
+            'maybe process is not running anymore
+        End Try
+    End Sub
+
+End Class
