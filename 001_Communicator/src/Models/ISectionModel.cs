@@ -36,8 +36,8 @@ namespace Communicator.Models
         bool IsSecure();
 
         /**
-         * all secure fields
+         * all secure fields: key names whose values are stored encrypted, in any section
          */
-        public static readonly string[] SECURE_FIELDS = new string[] { "proxyPassword", "proxypwd" };
+        public static readonly string[] SECURE_FIELDS = new string[] { "proxyPassword", "proxypwd", "PASSWD", "BASE", "CRM", "MURL", "BACKEND_PASS", "SURL", "PIN", "DEVICE_AUTH_KEY" };
     }
 }

@@ -4,14 +4,6 @@ using Communicator.Helper;
 
 namespace Communicator.Models
 {
-    /// <summary>
-    /// Key names whose values are stored encrypted, in any section.
-    /// </summary>
-    public interface ISectionModel
-    {
-        public static string[] SECURE_FIELDS = { "PASSWD", "BASE", "CRM", "MURL", "BACKEND_PASS", "SURL", "PIN", "DEVICE_AUTH_KEY" };
-    }
-
     public class SectionModel: ISectionModel
     {
         public const string SECTION_LOCAL = "local";

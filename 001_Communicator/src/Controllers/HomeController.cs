@@ -1,0 +1,65 @@
+using Communicator.Database;
+using Communicator.Helper;
+using Communicator.Models;
+using Microsoft.AspNetCore.Mvc;
+
+namespace Communicator.Controllers
+{
+    /// <summary>
+    /// The status page, the history page and the upload of an INI configuration.
+    /// </summary>
+    public class HomeController : Controller
+    {
+        private const long UPLOAD_SIZE_LIMIT = 1024 * 1024;
+        private readonly ILogger<HomeController> logger;
+
+        public HomeController(ILogger<HomeController> logger)
+        {
+            this.logger = logger;
+        }
+
+        public static string getRouteHome()
+        {
+            return "/";
+        }
+
+        public static string getRouteHistory()
+        {
+            return "/Home/History";
+        }
+
+        public IActionResult Index()
+        {
+            var request = RequestWorker.GetFirstBlockedRequest();
+            var model = new ActionViewModel();
+            model.text = request == null
+                ? "No request in progress."
+                : "Request " + request.tid + " (" + request.action + ") in progress since " + DateTimeHelper.GetFormatedDateTimeString(request.dateStart) + ".";
+            return View(model);
+        }
+
+        public IActionResult History()
+        {
+            return View(new HistoryDB().GetList());
+        }
+
+        /// <summary>
+        /// Imports an uploaded .ini configuration and writes it out to communicator.ini.
+        /// </summary>
+        [HttpPost]
+        public async Task<IActionResult> Upload(IFormFile file)
+        {
+            var model = new ActionViewModel { text = "The file was not imported." };
+            byte[] content = file == null ? new byte[0] : await FileValidationHelper.ProcessFormFile(file, logger, new string[] { ".ini" }, UPLOAD_SIZE_LIMIT);
+            if (content.Length > 0)
+            {
+                IniFileReader reader = new IniFileReader();
+                reader.readIniFile(content);
+                reader.importConfiguration();
+                FileHelper.WriteIniFile();
+                model.text = "The configuration was imported.";
+            }
+            return View("Index", model);
+        }
+    }
+}

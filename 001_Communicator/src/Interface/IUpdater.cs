@@ -1,0 +1,9 @@
+namespace Communicator.Interface
+{
+    /// <summary>
+    /// Marks the classes that talk to the update server.
+    /// </summary>
+    public interface IUpdater
+    {
+    }
+}

@@ -1,0 +1,10 @@
+namespace Communicator.Interface
+{
+    /// <summary>
+    /// Checks whether a value may be changed.
+    /// </summary>
+    public interface IValidate
+    {
+        bool validate();
+    }
+}
