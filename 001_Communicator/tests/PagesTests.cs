@@ -18,7 +18,7 @@ namespace Communicator.Tests
             using var factory = new WebApplicationFactory<Program>();
             using var client = factory.CreateClient();
 
-            new HistoryDB().AddHistory(new HistoryModel { action = "print", dateDone = "20261201120000", result = "printed fine", requestID = 7 });
+            new HistoryDB().AddHistory(new HistoryModel { action = "print", dateDone = DateTimeHelper.GetDateTimeString(), result = "printed fine", requestID = 7 });
             new DevicesDB().AddDevice(new DevicesModel { type = "usb", vendor = "Boca", product = "Lemur", port = "USB001" });
             Assert.Contains("No request in progress", await client.GetStringAsync(HomeController.getRouteHome()));
             Assert.Contains("printed fine", await client.GetStringAsync(HomeController.getRouteHistory()));
