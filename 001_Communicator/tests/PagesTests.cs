@@ -2,21 +2,16 @@ using Communicator.Controllers;
 using Communicator.Database;
 using Communicator.Helper;
 using Communicator.Models;
-using Microsoft.AspNetCore.Mvc.Testing;
 using Xunit;
 
 namespace Communicator.Tests
 {
-    public class PagesTests
+    public class PagesTests : TestEnvironment
     {
         [Fact]
         public async Task PagesShowTheDatabaseAndTheUploadIsImportedAndExported()
         {
-            string appPath = Directory.CreateTempSubdirectory("communicator-test").FullName;
-            Environment.SetEnvironmentVariable("commonAppPath", appPath);
-            FileHelper.iniFile = null;
-            using var factory = new WebApplicationFactory<Program>();
-            using var client = factory.CreateClient();
+            using var client = StartProgram();
 
             new HistoryDB().AddHistory(new HistoryModel { action = "print", dateDone = DateTimeHelper.GetDateTimeString(), result = "printed fine", requestID = 7 });
             new DevicesDB().AddDevice(new DevicesModel { type = "usb", vendor = "Boca", product = "Lemur", port = "USB001" });

@@ -1,5 +1,6 @@
 using Communicator;
 using Communicator.Helper;
+using Microsoft.AspNetCore.Mvc.Testing;
 using Microsoft.Extensions.Configuration;
 using Xunit;
 
@@ -26,6 +27,26 @@ namespace Communicator.Tests
             Program.config = new ConfigurationBuilder().AddInMemoryCollection(values).Build();
             FileHelper.iniFile = null;
             RuntimeHelper.lifetime = null;
+        }
+
+        /// <summary>
+        /// Starts the program's web application on this test's folder.
+        /// </summary>
+        protected HttpClient StartProgram()
+        {
+            Environment.SetEnvironmentVariable("commonAppPath", appPath);
+            return new WebApplicationFactory<Program>().CreateClient(new WebApplicationFactoryClientOptions { AllowAutoRedirect = false });
+        }
+
+        /// <summary>
+        /// Writes an executable script that appends its name and arguments to log.
+        /// </summary>
+        protected static string WriteScript(string path, string log)
+        {
+            Directory.CreateDirectory(Path.GetDirectoryName(path)!);
+            File.WriteAllText(path, "#!/bin/sh\necho \"$(basename \"$0\") $@ $(grep '^charset=' \"$1\" 2>/dev/null | tr -d '\\r')\" >> " + log + "\n");
+            File.SetUnixFileMode(path, UnixFileMode.UserRead | UnixFileMode.UserWrite | UnixFileMode.UserExecute);
+            return path;
         }
     }
 }

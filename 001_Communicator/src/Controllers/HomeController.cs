@@ -44,6 +44,41 @@ namespace Communicator.Controllers
         }
 
         /// <summary>
+        /// Takes a request of the web page: "action" names what to do, the other parameters go
+        /// with it. A module action is queued for the Walker, "register" registers the update
+        /// server and "kobcrm" starts the CRM export.
+        /// </summary>
+        [ActionName("request")]
+        public IActionResult HandleRequest()
+        {
+            var parameters = new Dictionary<string, string>();
+            foreach (var pair in Request.HasFormContentType ? Request.Query.Concat(Request.Form) : Request.Query)
+            {
+                parameters[pair.Key] = pair.Value.ToString();
+            }
+            string action = parameters.GetValueOrDefault("action", string.Empty);
+
+            if (action == RequestModel.REQUEST_MOD_REGISTER)
+            {
+                int.TryParse(parameters.GetValueOrDefault("formID"), out int formID);
+                var register = new RegisterUpdateServer(formID, parameters.GetValueOrDefault("registerKey", string.Empty), parameters.GetValueOrDefault("returnURL", string.Empty));
+                return Redirect(register.Register() == RegisterUpdateServer.NO_ERROR ? register.GetSuccessResultURL() : register.RetErrorResultURL());
+            }
+            if (action == RequestModel.REQUEST_MOD_CRM)
+            {
+                return Content(new Crm(parameters.GetValueOrDefault("customerId", string.Empty), logger).StartModul());
+            }
+
+            var request = new RequestModel(DateTimeHelper.GetDateTimeString(), string.Empty, action, RequestModel.ACTION_STATE_OPEN,
+                string.Concat(parameters.Select(p => p.Key + "=" + p.Value + "\r\n")), string.Empty);
+            if (request.GetModulNameForAction(action) == string.Empty)
+            {
+                return BadRequest("unknown action " + action);
+            }
+            return Content("tid=" + new RequestDB().Add(request));
+        }
+
+        /// <summary>
         /// Imports an uploaded .ini configuration and writes it out to communicator.ini.
         /// </summary>
         [HttpPost]
