@@ -31,6 +31,10 @@ namespace Communicator
             new Walker(int.Parse(config["walkerInterval"]), app.Services.GetRequiredService<ILogger<Walker>>());
             new PurgeDataBaseTimer(int.Parse(config["purgeInterval"]));
 
+            if (app.Lifetime.ApplicationStopping.IsCancellationRequested)
+            {
+                return;
+            }
             app.Start();
 #if WINDOWS
             new Visualizer(app.Services.GetRequiredService<Microsoft.Extensions.Localization.IStringLocalizer<Visualizer>>(), int.Parse(config["iconInterval"]));

@@ -177,6 +177,7 @@ namespace Communicator.Models
         private void ExtractOrMoveFile()
         {
             tmpExtractedFile = FileHelper.GetExtractedFileName(releasedDate);
+            Directory.CreateDirectory(FileHelper.GetUpdateFolderPath());
             if (contentType == "application/zip")
             {
                 ZipArchive za = ZipFile.Open(tmpDownLoadFile, ZipArchiveMode.Read);
