@@ -80,9 +80,11 @@ Public Class RfcServerTests
    End Sub
 
    <Fact>
-   Public Sub TraceIsClearedAndRead()
+   Public Sub TraceIsClearedAndReadAndTheAddInWritesToIt()
       Launch("C1", "BWUSER")
       Assert.Contains("Excel launched and connected for session C1", pServer.CallFunction("RS_PREC_GET_CURRENT_LOG").Element("E_LOG").Value)
+      pServer.CallFunction("RS_PREC_LAUNCH_EXCEL", New XElement("USER", "BWUSER"), New XElement("SESSIONID", "C2"), New XElement("NEWVERSION", ""))
+      Assert.Contains("-> Trace writer set", pServer.CallFunction("RS_PREC_GET_CURRENT_LOG").Element("E_LOG").Value)
       Assert.Equal("0", pServer.CallFunction("RS_PREC_INITIALIZE_LOG").Element("E_SUBRC").Value)
       Dim lLog = pServer.CallFunction("RS_PREC_GET_CURRENT_LOG").Element("E_LOG").Value
       Assert.Contains("Trace Started", lLog)
