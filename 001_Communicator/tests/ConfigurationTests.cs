@@ -54,6 +54,12 @@ namespace Communicator.Tests
             Assert.True(new ValidationHelper(new SpecialPrinterModel("dpi", "300", 4)).validate());
         }
 
+        [Fact]
+        public void EqualSectionModelsAreOneKey()
+        {
+            Assert.True(new HashSet<SectionModel> { new PrinterModel("dpi", "300", 1) }.Contains(new PrinterModel("dpi", "300", 0)));
+        }
+
         [Theory]
         [InlineData("a.ini", "", 100)]
         [InlineData("a.ini", "[local]\r\ncharset=utf-8\r\n", 5)]

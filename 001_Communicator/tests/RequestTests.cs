@@ -40,6 +40,55 @@ namespace Communicator.Tests
         }
 
         [Fact]
+        public void WalkerGoesOnAfterAFailedTick()
+        {
+            // the program runs alone in its own process, so no other test's timer starts its walker again
+            string log = Path.Combine(appPath, "modules.log");
+            WriteScript(Path.Combine(appPath, "Modules", "mod_printer_ex.exe"), log);
+            SQLiteAdapter.CreateDataBase();
+            Sql("ALTER TABLE modules RENAME TO modules_gone");
+            var requests = new RequestDB();
+            requests.Add(new RequestModel("", "", "print", RequestModel.ACTION_STATE_OPEN, "action=print\r\n", ""));
+
+            var listener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((System.Net.IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            var info = new System.Diagnostics.ProcessStartInfo("dotnet") { WorkingDirectory = appPath, RedirectStandardOutput = true };
+            foreach (var arg in new[] { Path.Combine(AppContext.BaseDirectory, "Communicator.dll"), "--commonAppPath", appPath,
+                "--walkerInterval", "100", "--baseUrl", "http://localhost:" + port })
+            {
+                info.ArgumentList.Add(arg);
+            }
+            using var program = System.Diagnostics.Process.Start(info)!;
+            try
+            {
+                for (int i = 0; i < 100 && requests.Get(1)!.state != RequestModel.ACTION_STATE_WORK; i++)
+                {
+                    Thread.Sleep(100);
+                }
+                Sql("ALTER TABLE modules_gone RENAME TO modules");
+                requests.Add(new RequestModel("", "", "print", RequestModel.ACTION_STATE_OPEN, "action=print\r\n", ""));
+                for (int i = 0; i < 50 && !File.Exists(log); i++)
+                {
+                    Thread.Sleep(100);
+                }
+                Assert.True(File.Exists(log));
+            }
+            finally
+            {
+                program.Kill();
+            }
+        }
+
+        private void Sql(string command)
+        {
+            using var conn = new System.Data.SQLite.SQLiteConnection(connectionString);
+            conn.Open();
+            new System.Data.SQLite.SQLiteCommand(command, conn).ExecuteNonQuery();
+        }
+
+        [Fact]
         public async Task UnknownActionIsRefused()
         {
             using var client = StartProgram();
@@ -51,6 +100,7 @@ namespace Communicator.Tests
         [InlineData("formID=5&registerKey=abc&returnURL=https%3A%2F%2Flocalhost%2Fr%3Fx%3D1", "https://localhost/r?x=1&register_result=1")]
         [InlineData("formID=5&registerKey=&returnURL=https%3A%2F%2Flocalhost%2Fr%3Fx%3D1", "https://localhost/r?x=1&register_result=-1")]
         [InlineData("formID=0&registerKey=abc&returnURL=https%3A%2F%2Flocalhost%2Fr%3Fx%3D1", "https://localhost/r?x=1&register_result=-1")]
+        [InlineData("formID=5&registerKey=abc&returnURL=r%3Fx%3D1", "r?x=1&register_result=-1")]
         public async Task RegisterRedirectsToTheResult(string query, string location)
         {
             using var client = StartProgram();

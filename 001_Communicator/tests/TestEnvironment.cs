@@ -39,12 +39,12 @@ namespace Communicator.Tests
         }
 
         /// <summary>
-        /// Writes an executable script that appends its name and arguments to log.
+        /// Writes an executable script that appends, after a short wait, its name and arguments to log.
         /// </summary>
         protected static string WriteScript(string path, string log)
         {
             Directory.CreateDirectory(Path.GetDirectoryName(path)!);
-            File.WriteAllText(path, "#!/bin/sh\necho \"$(basename \"$0\") $@ $(grep '^charset=' \"$1\" 2>/dev/null | tr -d '\\r')\" >> " + log + "\n");
+            File.WriteAllText(path, "#!/bin/sh\nsleep 0.3\necho \"$(basename \"$0\") $@ $(grep '^charset=' \"$1\" 2>/dev/null | tr -d '\\r')\" >> " + log + "\n");
             File.SetUnixFileMode(path, UnixFileMode.UserRead | UnixFileMode.UserWrite | UnixFileMode.UserExecute);
             return path;
         }

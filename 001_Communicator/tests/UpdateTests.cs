@@ -72,6 +72,17 @@ namespace Communicator.Tests
         }
 
         [Fact]
+        public void UpdateWhoseInstallerDoesNotStartIsTriedAgain()
+        {
+            MakeRelease(DATE + ".zip", typeof(FactAttribute).Assembly.Location, (UnixFileMode)0x1A4);
+
+            new Updater().Update();
+
+            Assert.Equal(string.Empty, new UpdateConfiguration().GetKey("RELEASED_DATE"));
+            Assert.False(lifetime.ApplicationStopping.IsCancellationRequested);
+        }
+
+        [Fact]
         public void MissingFontsAreDownloadedIntoTheirFolders()
         {
             string freeFonts = Path.Combine(appPath, "Fonts", "ff");
@@ -100,7 +111,7 @@ namespace Communicator.Tests
         /// <summary>
         /// A release: the installer script with a cabinet appended that holds ETLx86/Communicator.dll.
         /// </summary>
-        private void MakeRelease(string name, string dll)
+        private void MakeRelease(string name, string dll, UnixFileMode mode = (UnixFileMode)0x1ED)
         {
             string folder = Directory.CreateTempSubdirectory("release").FullName;
             Directory.CreateDirectory(Path.Combine(folder, "ETLx86"));
@@ -118,7 +129,7 @@ namespace Communicator.Tests
             {
                 stream.Write(File.ReadAllBytes(Path.Combine(folder, "update.cab")));
             }
-            File.SetUnixFileMode(installer, (UnixFileMode)0x1ED);
+            File.SetUnixFileMode(installer, mode);
             using (var zip = ZipFile.Open(Path.Combine(server.releases, name), ZipArchiveMode.Create))
             {
                 zip.CreateEntryFromFile(installer, Path.GetFileName(installer));

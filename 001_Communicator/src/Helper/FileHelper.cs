@@ -278,7 +278,7 @@ namespace Communicator.Helper
                 var dirInfo = new DirectoryInfo(filePath);
                 var security = dirInfo.GetAccessControl();
                 var everyone = new SecurityIdentifier(WellKnownSidType.WorldSid, null);
-                var rule = new FileSystemAccessRule(everyone, FileSystemRights.FullControl, InheritanceFlags.ObjectInherit | InheritanceFlags.ContainerInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow);
+                var rule = new FileSystemAccessRule(everyone, FileSystemRights.ReadAndExecute, InheritanceFlags.ObjectInherit | InheritanceFlags.ContainerInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow);
                 security.AddAccessRule(rule);
                 dirInfo.SetAccessControl(security);
             }

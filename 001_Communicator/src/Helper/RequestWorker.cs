@@ -13,7 +13,7 @@ namespace Communicator.Helper
 
         /// <summary>
         /// Writes the request to the shared ini file, launches the named module with the ini path
-        /// and request tid as arguments, then rewrites the ini file.
+        /// and request tid as arguments, waits for it to end, then rewrites the ini file.
         /// </summary>
         public bool StartLocalProgram(string modulName, RequestModel request)
         {
@@ -58,22 +58,20 @@ namespace Communicator.Helper
             bool result;
             try
             {
-                var modProcess = new System.Diagnostics.Process();
+                using var modProcess = new System.Diagnostics.Process();
                 modProcess.StartInfo.FileName = modPath;
                 modProcess.StartInfo.ArgumentList.Add(iniPath);
                 modProcess.StartInfo.ArgumentList.Add(request.tid.ToString());
-                // Start returns without waiting for the module to exit; the result only reports
-                // whether a process was launched.
+                // The result only reports whether a process was launched.
                 result = modProcess.Start();
+                // important, other wise the modul may reads a empty file
+                modProcess.WaitForExit();
             }
             catch (Exception ex)
             {
                 logger.LogError(ex, "Failed to start {modPath}", modPath);
                 result = false;
             }
-
-            // important, other wise the modul may reads a empty file
-            Thread.Sleep(100);
 
             // This second write runs on every path after the launch attempt, including a failed
             // start, so the ini file does not keep the request data.

@@ -61,10 +61,11 @@ namespace Communicator.Models
             // clear old export file
             try
             {
-                // If the path has no directory part, GetDirectoryName returns an empty string.
-                // CreateDirectory then throws, and this returns the write error.
+                // If the path has no directory part, GetDirectoryName returns an empty string and
+                // the file is written to the current folder.
                 string? directory = Path.GetDirectoryName(exportFile);
-                Directory.CreateDirectory(directory);
+                if (!string.IsNullOrEmpty(directory))
+                    Directory.CreateDirectory(directory);
                 // clear old export file
                 File.WriteAllText(exportFile, fileContent);
             }
@@ -77,7 +78,7 @@ namespace Communicator.Models
             bool startProgram;
             try
             {
-                Process program = new Process();
+                using Process program = new Process();
                 program.StartInfo.FileName = this.startProgram;
                 // ArgumentList quotes the path for the process, so spaces in it stay a single
                 // argument.
@@ -145,7 +146,7 @@ namespace Communicator.Models
             // template must exists
             if (!layoutFileInfo.Exists)
             {
-                logger.LogError("Missing the crm template", this.layoutPath);
+                logger.LogError("Missing the crm template {layoutPath}", this.layoutPath);
                 return null;
             }
 

@@ -245,7 +245,7 @@ namespace Communicator.Models
 
                             // create new database model
                             sectionDB = SectionFactory.GetDatabaseModelForSection(currentSection);
-                            if (sectionModel == null)
+                            if (sectionDB == null)
                             {
                                 Log.Information("no db model for secion: {currentSection} found ", currentSection);
                                 continue;

@@ -114,7 +114,11 @@ namespace Communicator.Models
                 return ERROR_WRONG_PARAMETER;
             }
             // get server from URL
-            Uri returnValue = new Uri(registerModel.returnURL);
+            if (!Uri.TryCreate(registerModel.returnURL, UriKind.Absolute, out Uri? returnValue))
+            {
+                Log.Error("Register update result url is not valid!");
+                return ERROR_WRONG_PARAMETER;
+            }
             registerModel.updateServer = returnValue.Host;
 
             return NO_ERROR;

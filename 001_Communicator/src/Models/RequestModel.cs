@@ -49,8 +49,7 @@ namespace Communicator.Models
         }
 
         /// <summary>
-        /// Compares all fields, including tid. GetHashCode is not overridden to match, so equal
-        /// instances may hash differently in sets and dictionaries.
+        /// Compares all fields, including tid; GetHashCode combines the same fields.
         /// </summary>
         public override bool Equals(Object obj)
         {
@@ -95,7 +94,7 @@ namespace Communicator.Models
 
         public override int GetHashCode()
         {
-            return base.GetHashCode();
+            return HashCode.Combine(tid, dateRequest, dateStart, action, state, request, htmloutput);
         }
 
         /// <summary>
@@ -113,7 +112,7 @@ namespace Communicator.Models
                 if (this.request.Contains(key))
                 {
                     int index = this.request.IndexOf(key);
-                    if (index != -1)
+                    if (index != -1 && index + key.Length < this.request.Length)
                     {
                         string tmp = this.request.Substring(index + key.Length + 1);
                         int returnIndex = tmp.IndexOf("\r\n");

@@ -61,7 +61,7 @@ namespace Communicator.Models
 
         public override int GetHashCode()
         {
-            return base.GetHashCode();
+            return HashCode.Combine(section, name, value);
         }
 
         public void SetEditable(int editable)

@@ -102,7 +102,7 @@ namespace Communicator.Models
             }
 
             // make send data
-            string postData = "WES=" + wes;
+            string postData = "WES=" + Uri.EscapeDataString(wes);
             postData += "&FONT_ID=" + Uri.EscapeDataString(tid);
             postData += "&FILE_NAME=" + Uri.EscapeDataString(fileName);
 
@@ -115,17 +115,16 @@ namespace Communicator.Models
             http.ContentType = "application/x-www-form-urlencoded";
             http.ContentLength = byteData.Length;
 
-            // Send POST data
-            using (Stream postStream = http.GetRequestStream())
-            {
-                postStream.Write(byteData, 0, byteData.Length);
-            }
-
             // start request
             HttpWebResponse response = null;
 
             try
             {
+                // Send POST data
+                using (Stream postStream = http.GetRequestStream())
+                {
+                    postStream.Write(byteData, 0, byteData.Length);
+                }
                 response = (HttpWebResponse)http.GetResponse();
             }
             catch (Exception e)

@@ -63,11 +63,11 @@ namespace Communicator.Models
                 /* Downloading the file from the server. */
                 if (GetUpdate())
                 {
+                    /* Extracting the file from the zip file if it is a zip file else move the file to the update folder. */
+                    ExtractOrMoveFile();
                     /* Writing the released date to the configuration file. */
                     updateConfiguration.AddKey("RELEASED_DATE", releasedDate);
                     Log.Information("Wirte released date: " + releasedDate);
-                    /* Extracting the file from the zip file if it is a zip file else move the file to the update folder. */
-                    ExtractOrMoveFile();
                 }
                 else
                 {
@@ -110,9 +110,10 @@ namespace Communicator.Models
                 }
                 if (!started)
                 {
-                    /* Deleting the file if the process is not started. */
+                    /* Deleting the file if the process is not started, and the released date, so the update is tried again. */
                     FileHelper.DeleteFile(tmpExtractedFile);
                     FileHelper.DeleteFile(tmpConfigurationFile);
+                    versionConfigration.AddKeys(new Dictionary<string, string> { { "RELEASED_DATE", string.Empty } });
                     return;
                 }
                 Log.Information("Update successfull started!");
@@ -188,6 +189,7 @@ namespace Communicator.Models
                         entry.ExtractToFile(tmpExtractedFile);
                     }
                 }
+                za.Dispose();
                 FileHelper.DeleteFile(tmpDownLoadFile);
             }
             else if (contentType == "application/exe")
@@ -246,14 +248,13 @@ namespace Communicator.Models
             /* Setting the content type and content length of the request. */
             req.ContentType = "application/x-www-form-urlencoded";
             req.ContentLength = arr.Length;
-            using (Stream post = req.GetRequestStream())
-            {
-                post.Write(arr, 0, arr.Length);
-            }
-
             HttpWebResponse? res = null;
             try
             {
+                using (Stream post = req.GetRequestStream())
+                {
+                    post.Write(arr, 0, arr.Length);
+                }
                 res = (HttpWebResponse)req.GetResponse();
             }
             catch(Exception e)
@@ -340,14 +341,13 @@ namespace Communicator.Models
             /* Setting the content type and content length of the request. */
             req.ContentType = "application/x-www-form-urlencoded";
             req.ContentLength = arr.Length;
-            using (Stream post = req.GetRequestStream())
-            {
-                post.Write(arr, 0, arr.Length);
-            }
-
             HttpWebResponse? res = null;
             try
             {
+                using (Stream post = req.GetRequestStream())
+                {
+                    post.Write(arr, 0, arr.Length);
+                }
                 res = (HttpWebResponse)req.GetResponse();
             }
             catch (Exception e)

@@ -116,7 +116,7 @@ namespace Communicator.Models
         }
         private void CallURL(string url)
         {
-            Process p = new Process();
+            using Process p = new Process();
             try
             {
                 p.StartInfo.UseShellExecute = true;

@@ -32,8 +32,14 @@ namespace Communicator.Models
         private void OnTimedEvent(Object source, ElapsedEventArgs e)
         {
             timer.Enabled = false;
-            TestOpenRequests();
-            timer.Enabled = true;
+            try
+            {
+                TestOpenRequests();
+            }
+            finally
+            {
+                timer.Enabled = true;
+            }
         }
 
         /// <summary>
