@@ -1,6 +1,7 @@
 using Communicator.Database;
 using Communicator.Helper;
 using Communicator.Models;
+using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging.Abstractions;
 using Xunit;
 
@@ -42,13 +43,13 @@ namespace Communicator.Tests
         [Fact]
         public void WalkerGoesOnAfterAFailedTick()
         {
-            // the program runs alone in its own process, so no other test's timer starts its walker again
+            // the program runs alone in its own process; the walkers of this process look elsewhere
             string log = Path.Combine(appPath, "modules.log");
             WriteScript(Path.Combine(appPath, "Modules", "mod_printer_ex.exe"), log);
             SQLiteAdapter.CreateDataBase();
+            Program.config = new ConfigurationBuilder().AddInMemoryCollection(new Dictionary<string, string?> { { "commonAppPath", Directory.CreateTempSubdirectory().FullName } }).Build();
             Sql("ALTER TABLE modules RENAME TO modules_gone");
-            var requests = new RequestDB();
-            requests.Add(new RequestModel("", "", "print", RequestModel.ACTION_STATE_OPEN, "action=print\r\n", ""));
+            Sql("INSERT INTO request (action, state) VALUES ('print', 'o')");
 
             var listener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
             listener.Start();
@@ -63,12 +64,12 @@ namespace Communicator.Tests
             using var program = System.Diagnostics.Process.Start(info)!;
             try
             {
-                for (int i = 0; i < 100 && requests.Get(1)!.state != RequestModel.ACTION_STATE_WORK; i++)
+                for (int i = 0; i < 100 && (string)Sql("SELECT state FROM request WHERE tid=1")! != RequestModel.ACTION_STATE_WORK; i++)
                 {
                     Thread.Sleep(100);
                 }
                 Sql("ALTER TABLE modules_gone RENAME TO modules");
-                requests.Add(new RequestModel("", "", "print", RequestModel.ACTION_STATE_OPEN, "action=print\r\n", ""));
+                Sql("INSERT INTO request (action, state) VALUES ('print', 'o')");
                 for (int i = 0; i < 50 && !File.Exists(log); i++)
                 {
                     Thread.Sleep(100);
@@ -81,11 +82,11 @@ namespace Communicator.Tests
             }
         }
 
-        private void Sql(string command)
+        private object? Sql(string command)
         {
             using var conn = new System.Data.SQLite.SQLiteConnection(connectionString);
             conn.Open();
-            new System.Data.SQLite.SQLiteCommand(command, conn).ExecuteNonQuery();
+            return new System.Data.SQLite.SQLiteCommand(command, conn).ExecuteScalar();
         }
 
         [Fact]

@@ -1,4 +1,5 @@
 using Communicator;
+using Communicator.Database;
 using Communicator.Helper;
 using Microsoft.AspNetCore.Mvc.Testing;
 using Microsoft.Extensions.Configuration;
@@ -16,9 +17,14 @@ namespace Communicator.Tests
         protected readonly string appPath;
         protected string connectionString => "Data Source=" + Path.Combine(appPath, "ET-local.db");
 
+        // a database made once: the timers of earlier tests' programs go on in this process and
+        // would otherwise race a test in making its database
+        private static readonly string database = CreateDatabase();
+
         protected TestEnvironment(Dictionary<string, string?>? settings = null)
         {
             appPath = Directory.CreateTempSubdirectory("communicator-test").FullName;
+            File.Copy(database, Path.Combine(appPath, "ET-local.db"));
             var values = new Dictionary<string, string?> { { "commonAppPath", appPath }, { "debug", "no" } };
             foreach (var setting in settings ?? new Dictionary<string, string?>())
             {
@@ -27,6 +33,14 @@ namespace Communicator.Tests
             Program.config = new ConfigurationBuilder().AddInMemoryCollection(values).Build();
             FileHelper.iniFile = null;
             RuntimeHelper.lifetime = null;
+        }
+
+        private static string CreateDatabase()
+        {
+            string folder = Directory.CreateTempSubdirectory("communicator-db").FullName;
+            Program.config = new ConfigurationBuilder().AddInMemoryCollection(new Dictionary<string, string?> { { "commonAppPath", folder } }).Build();
+            SQLiteAdapter.CreateDataBase();
+            return Path.Combine(folder, "ET-local.db");
         }
 
         /// <summary>
