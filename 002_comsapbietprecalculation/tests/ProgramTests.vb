@@ -57,12 +57,22 @@ Public Class ProgramTests
    <Fact>
    Public Sub TrustedLocationMovesTheFolders()
       Environment.SetEnvironmentVariable("BW", Environ("TEMP") & "\trusted")
-      Registry.ClassesRoot.CreateSubKey("SAP.BusinessExplorer.Analyzer\ANA_TRUST_XL2010").SetValue("TRUST", "X")
+      If Directory.Exists(Environ("BW")) Then Directory.Delete(Environ("BW"), True)
+      Using lKey = Registry.ClassesRoot.CreateSubKey("SAP.BusinessExplorer.Analyzer\ANA_TRUST_XL2010")
+         lKey.SetValue("TRUST", "X")
+      End Using
       Try
          BExFileUtilities.WorkbookTrusted()
          Assert.Equal(Environ("TEMP") & "\trusted\BW\Analyzer\Workbooks", BExFileUtilities.Workbooks)
+         ' a server started on a trusted machine makes its folders there and writes its trace
+         Using lServer As New RfcServerProcess
+            lServer.CallFunction("RS_PREC_GET_SERVER_STATUS")
+         End Using
+         Assert.True(File.Exists(BExTrace.TraceFileName))
       Finally
-         Registry.ClassesRoot.CreateSubKey("SAP.BusinessExplorer.Analyzer\ANA_TRUST_XL2010").DeleteValue("TRUST")
+         Using lKey = Registry.ClassesRoot.CreateSubKey("SAP.BusinessExplorer.Analyzer\ANA_TRUST_XL2010")
+            lKey.DeleteValue("TRUST")
+         End Using
          BExFileUtilities.WorkbookTrusted()
       End Try
       Assert.Equal(Environ("TEMP") & "\BW\Analyzer\Workbooks", BExFileUtilities.Workbooks)

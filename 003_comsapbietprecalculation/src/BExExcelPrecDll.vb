@@ -156,20 +156,21 @@ Public Class BexExcelPrecDll
                             End If
                             Dim liProcCount As Integer = 0
                             For Each laProcess In Process.GetProcesses
-                                If laProcess.ProcessName = "EXCEL.EXE" Then
+                                If laProcess.ProcessName = "EXCEL" Then
                                     liProcCount += 1
                                 End If
                             Next
 
                             BExTrace.WriteLine("BExExcelPrecDll.ExcelApp: Failed to create Excel object. Retry: " & liRetryCount)
                             BExTrace.WriteLine("BExExcelPrecDll.ExcelApp: Number of current Excel processes running: " & liProcCount)
-                            BExTrace.WriteLine(ex)
+                            BExTrace.WriteLine(exl)
                             BExTrace.WriteLineSeparator()
 
 
                         End Try
                     End While
                 End Try
+                If laExcelLock IsNot Nothing Then laExcelLock.Dispose()
 
                 If pExcelApp Is Nothing Then
                     Throw New Exception("Failed to create Excel Application")
@@ -285,9 +286,13 @@ Public Class BexExcelPrecDll
                     laExcelLock = New Threading.Semaphore(1, 1, cBExPrecalc_LoadAddin)
                     laExcelLock.WaitOne()
                     BExTrace.WriteLine("Enter semaphore for BExAnalyzer addin")
-                    ExcelApp.Workbooks.Open(FileName:=AppDomain.CurrentDomain.BaseDirectory & "\" & cSAPBEXp)
-                    BExTrace.WriteLine("Exit semaphore for BExAnalyzer addin")
-                    laExcelLock.Release()
+                    Try
+                        ExcelApp.Workbooks.Open(FileName:=AppDomain.CurrentDomain.BaseDirectory & "\" & cSAPBEXp)
+                        BExTrace.WriteLine("Exit semaphore for BExAnalyzer addin")
+                    Finally
+                        laExcelLock.Release()
+                        laExcelLock.Dispose()
+                    End Try
                     BExTrace.WriteLine("Using Version " & ExcelApp.workbooks(cSAPBEXp).CustomDocumentProperties("Version").value & " of " & cSAPBEXp)
                 End If
             Catch ex As System.Runtime.InteropServices.COMException
@@ -324,9 +329,13 @@ Public Class BexExcelPrecDll
             BExTrace.WriteLine("Enter semaphore for BExAnalyzer addin")
             ' Opening a workbook through automation does not run its Auto_Open macros, so they are
             ' run explicitly here.
-            ExcelApp.Workbooks.Open(lsBexAnalyzerPath & "\" & cBExAnalyzer).runautomacros(1)
-            BExTrace.WriteLine("Exit semaphore for BExAnalyzer addin")
-            laExcelLock.Release()
+            Try
+                ExcelApp.Workbooks.Open(lsBexAnalyzerPath & "\" & cBExAnalyzer).runautomacros(1)
+                BExTrace.WriteLine("Exit semaphore for BExAnalyzer addin")
+            Finally
+                laExcelLock.Release()
+                laExcelLock.Dispose()
+            End Try
 
             BExTrace.WriteLine("Using Version " & ExcelApp.workbooks(cBExAnalyzer).CustomDocumentProperties("Version").value & " of " & cBExAnalyzer)
 
@@ -447,7 +456,12 @@ Public Class BexExcelPrecDll
             ' This uses pExcelApp directly rather than ExcelApp, so InitConnection must already
             ' have created Excel. SYSNO must be present and numeric, because Integer.Parse throws
             ' otherwise.
-            pTicketConnected = CBool(pExcelApp.Run("LogOn", lsUser, lsSystem, lsGwhost, Integer.Parse(lsSysno), lsClient, lsLanguage, lsSNCName, lsSNCQuality, lsTicket, "", True, lsTicket2))
+            Try
+                pTicketConnected = CBool(pExcelApp.Run("LogOn", lsUser, lsSystem, lsGwhost, Integer.Parse(lsSysno), lsClient, lsLanguage, lsSNCName, lsSNCQuality, lsTicket, "", True, lsTicket2))
+            Catch
+                If Not pTimer_logon Is Nothing Then pTimer_logon.Stop()
+                Throw
+            End Try
 
             BExTrace.WriteLine("Setting connection with ticket - end with " & pTicketConnected)
 
@@ -518,9 +532,10 @@ Public Class BexExcelPrecDll
 
                 If Not laProcess Is Nothing Then
 
-                    ' CloseMainWindow asks Excel to close; it does not terminate the process.
-                    ' Close releases only this Process handle.
+                    ' CloseMainWindow asks Excel to close; a process still running a second later,
+                    ' such as a hung Excel, is killed. Close releases only this Process handle.
                     laProcess.CloseMainWindow()
+                    If Not laProcess.WaitForExit(1000) Then laProcess.Kill()
                     laProcess.Close()
                     System.Threading.Thread.Sleep(1000)
                     laProcess.Refresh()
@@ -677,7 +692,7 @@ Public Class BexExcelPrecDll
             End Try
 
             'close workbook
-            ExcelApp.Run("BExAnalyzer.xla!LogOff")
+            If Not pOldWorkbook Then ExcelApp.Run("BExAnalyzer.xla!LogOff")
 
             ' Closing through automation does not run Auto_Close, so it is called explicitly, with
             ' events off.
@@ -713,6 +728,7 @@ Public Class BexExcelPrecDll
             KillProc()
             BExTrace.WriteLine("Excel based operations finished.")
         Catch ex As Exception
+            If Not pTimer Is Nothing Then pTimer.Stop()
             ' The timer handler sets pTimeoutReached before calling KillProc, so any exception
             ' raised after that is reported as BExPrecalcTimeoutException instead of the original
             ' error.

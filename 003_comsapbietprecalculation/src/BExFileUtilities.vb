@@ -77,12 +77,12 @@ Public Class BExFileUtilities
     End Sub
 
     ''' <summary>
-    ''' EnsureFolderStructure runs before WorkbookTrusted. On first load the flag is still
-    ''' False, so the folders are created under TEMP.
+    ''' WorkbookTrusted runs before EnsureFolderStructure, so the folders are created under the
+    ''' root that the later paths use.
     ''' </summary>
     Shared Sub New()
-        EnsureFolderStructure()
         WorkbookTrusted()
+        EnsureFolderStructure()
     End Sub
 
     Public Shared Sub EnsureFolderStructure()
@@ -114,17 +114,18 @@ Public Class BExFileUtilities
     ''' unreadable value leads to deletion.
     ''' </summary>
     Public Shared Sub Dispose()
-        Dim lKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC")
-        If Not lKey Is Nothing Then
-            Try
-                If CType(lKey.GetValue("KEEP_FILES", False), Boolean) Then
-                    'keep files!
-                    Exit Sub
-                End If
-            Catch ex As Exception
-                'don't stress!
-            End Try
-        End If
+        Using lKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC")
+            If Not lKey Is Nothing Then
+                Try
+                    If CType(lKey.GetValue("KEEP_FILES", False), Boolean) Then
+                        'keep files!
+                        Exit Sub
+                    End If
+                Catch ex As Exception
+                    'don't stress!
+                End Try
+            End If
+        End Using
         Dim lArrList As ArrayList
         ' The list is copied first because Delete removes entries from psFileList, and
         ' removing from a list while enumerating it throws. AddFile does not take this lock.

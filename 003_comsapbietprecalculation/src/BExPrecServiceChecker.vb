@@ -14,10 +14,15 @@ Public Class BExPrecServiceChecker
     ''' stopped.
     ''' </summary>
     Public Shared Sub CheckAndStopServices()
-        Dim lSvc As New ServiceController(pWindowsServiceMulti)
-        If lSvc.Status = ServiceControllerStatus.Running Then
-            lSvc.Stop()
-        End If
+        Using lSvc As New ServiceController(pWindowsServiceMulti)
+            Try
+                If lSvc.Status = ServiceControllerStatus.Running Then
+                    lSvc.Stop()
+                End If
+            Catch ex As InvalidOperationException
+                'the service is not installed
+            End Try
+        End Using
         KillProcess(pConsoleServiceMulti)
         KillProcess(pWorker)
         KillProcess(pConsoleService)
@@ -34,15 +39,15 @@ Public Class BExPrecServiceChecker
     End Function
 
     Private Shared Sub KillProcess(ByVal iProcessName As String)
-        Try
-            For Each lProc As System.Diagnostics.Process In System.Diagnostics.Process.GetProcessesByName(iProcessName)
+        For Each lProc As System.Diagnostics.Process In System.Diagnostics.Process.GetProcessesByName(iProcessName)
+            Try
                 ' The current process is skipped, so a process that shares one of these names
                 ' does not kill itself.
                 If lProc.Id <> System.Diagnostics.Process.GetCurrentProcess.Id Then lProc.Kill()
-            Next
-        Catch ex As Exception
-            'maybe process is not running anymore
-        End Try
+            Catch ex As Exception
+                'maybe process is not running anymore
+            End Try
+        Next
     End Sub
 
 End Class

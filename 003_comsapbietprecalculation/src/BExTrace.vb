@@ -95,7 +95,7 @@ Public Class BExTrace
     Public Shared ReadOnly Property TraceString() As String
         Get
             SyncLock psLockString
-                Dim lStream As FileStream
+                Dim lStream As FileStream = Nothing
                 Dim lReader As StreamReader
                 Dim lRet As String
                 Try
@@ -110,25 +110,28 @@ Public Class BExTrace
                     ' holding the lock does not deadlock.
                     WriteLine(ex)
                     Return ex.Message
+                Finally
+                    If lStream IsNot Nothing Then lStream.Close()
                 End Try
             End SyncLock
         End Get
     End Property
 
     Public Shared Sub Init()
-        Dim lKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC")
-        If Not lKey Is Nothing Then
-            Try
-                ' PREC_TRACE defaults to True. Only an explicit false value turns the trace
-                ' off, and an unreadable value leaves it on.
-                If Not CType(lKey.GetValue("PREC_TRACE", True), Boolean) Then
-                    'do not start a trace!
-                    Exit Sub
-                End If
-            Catch ex As Exception
-                'don't stress!
-            End Try
-        End If
+        Using lKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC")
+            If Not lKey Is Nothing Then
+                Try
+                    ' PREC_TRACE defaults to True. Only an explicit false value turns the trace
+                    ' off, and an unreadable value leaves it on.
+                    If Not CType(lKey.GetValue("PREC_TRACE", True), Boolean) Then
+                        'do not start a trace!
+                        Exit Sub
+                    End If
+                Catch ex As Exception
+                    'don't stress!
+                End Try
+            End If
+        End Using
 
         SyncLock psLockString
             Try

@@ -32,7 +32,7 @@ Namespace com.sap.bi.et.common
             'combine the 8 byte pairs of the GUID into
             'unsigned longs (no overflow possible)
             For iX = 0 To 7
-                aulGuid(iX) = 65536L * CLng(abGuid(iX * 2)) + CLng(abGuid(iX * 2 + 1))
+                aulGuid(iX) = 256L * CLng(abGuid(iX * 2)) + CLng(abGuid(iX * 2 + 1))
             Next iX
             ' Each pass divides the eight-element number by 36 in place, from the first element
             ' down, carrying the remainder forward. The last remainder becomes the next digit and
