@@ -99,9 +99,9 @@ namespace Communicator.Tests
 
         [Theory]
         [InlineData("formID=5&registerKey=abc&returnURL=https%3A%2F%2Flocalhost%2Fr%3Fx%3D1", "https://localhost/r?x=1&register_result=1")]
-        [InlineData("formID=5&registerKey=&returnURL=https%3A%2F%2Flocalhost%2Fr%3Fx%3D1", "https://localhost/r?x=1&register_result=-1")]
-        [InlineData("formID=0&registerKey=abc&returnURL=https%3A%2F%2Flocalhost%2Fr%3Fx%3D1", "https://localhost/r?x=1&register_result=-1")]
-        [InlineData("formID=5&registerKey=abc&returnURL=r%3Fx%3D1", "r?x=1&register_result=-1")]
+        [InlineData("formID=5&registerKey=&returnURL=https%3A%2F%2Flocalhost%2Fr%3Fx%3D1", "https://localhost/r?x=1&register_result=-2")]
+        [InlineData("formID=0&registerKey=abc&returnURL=https%3A%2F%2Flocalhost%2Fr%3Fx%3D1", "https://localhost/r?x=1&register_result=-2")]
+        [InlineData("formID=5&registerKey=abc&returnURL=r%3Fx%3D1", "r?x=1&register_result=-2")]
         public async Task RegisterRedirectsToTheResult(string query, string location)
         {
             using var client = StartProgram();

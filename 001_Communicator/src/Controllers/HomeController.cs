@@ -62,7 +62,8 @@ namespace Communicator.Controllers
             {
                 int.TryParse(parameters.GetValueOrDefault("formID"), out int formID);
                 var register = new RegisterUpdateServer(formID, parameters.GetValueOrDefault("registerKey", string.Empty), parameters.GetValueOrDefault("returnURL", string.Empty));
-                return Redirect(register.Register() == RegisterUpdateServer.NO_ERROR ? register.GetSuccessResultURL() : register.RetErrorResultURL());
+                int states = register.Register();
+                return Redirect(states == RegisterUpdateServer.NO_ERROR ? register.GetSuccessResultURL() : register.RetErrorResultURL(states));
             }
             if (action == RequestModel.REQUEST_MOD_CRM)
             {

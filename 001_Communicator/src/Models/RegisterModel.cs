@@ -131,10 +131,9 @@ namespace Communicator.Models
             return registerModel.returnURL + "&register_result=" + NO_ERROR;
         }
 
-        internal string RetErrorResultURL()
+        internal string RetErrorResultURL(int states)
         {
-            // Always reports ERROR_RESULT_URL_MISSING (-1), whatever check actually failed.
-            return registerModel.returnURL + "&register_result=" + ERROR_RESULT_URL_MISSING;
+            return registerModel.returnURL + "&register_result=" + states;
         }
     }
 }

@@ -161,9 +161,15 @@ namespace Communicator.Models
                 byte[] formatedBinary = Convert.FromBase64String(responseBody);
                 string tempFile = Path.GetTempFileName();
 
-                File.WriteAllBytes(tempFile, formatedBinary);
-                File.Copy(tempFile, fontsPath, true);
-                FileHelper.DeleteFile(tempFile);
+                try
+                {
+                    File.WriteAllBytes(tempFile, formatedBinary);
+                    File.Copy(tempFile, fontsPath, true);
+                }
+                finally
+                {
+                    FileHelper.DeleteFile(tempFile);
+                }
             }
             catch (Exception)
             {
