@@ -63,7 +63,7 @@ namespace Communicator.Controllers
                 int.TryParse(parameters.GetValueOrDefault("formID"), out int formID);
                 var register = new RegisterUpdateServer(formID, parameters.GetValueOrDefault("registerKey", string.Empty), parameters.GetValueOrDefault("returnURL", string.Empty));
                 int states = register.Register();
-                return Redirect(states == RegisterUpdateServer.NO_ERROR ? register.GetSuccessResultURL() : register.RetErrorResultURL(states));
+                return Redirect(states == RegisterUpdateServer.NO_ERROR ? register.GetSuccessResultURL() : register.GetErrorResultURL(states));
             }
             if (action == RequestModel.REQUEST_MOD_CRM)
             {

@@ -252,12 +252,12 @@ namespace Communicator.Helper
                 int val = (int)data[i];
                 int hundreds = val / 100;
                 val -= (hundreds * 100);
-                int tenth = val / 10;
-                val -= (tenth * 10);
-                int sigulars = val;
+                int tens = val / 10;
+                val -= (tens * 10);
+                int ones = val;
                 tmp.Append(hundreds);
-                tmp.Append(tenth);
-                tmp.Append(sigulars);
+                tmp.Append(tens);
+                tmp.Append(ones);
             }
             return tmp.ToString();
         }

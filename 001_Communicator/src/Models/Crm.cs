@@ -75,7 +75,7 @@ namespace Communicator.Models
             }
 
             // start the programm with the parameter
-            bool startProgram;
+            bool started;
             try
             {
                 using Process program = new Process();
@@ -83,17 +83,17 @@ namespace Communicator.Models
                 // ArgumentList quotes the path for the process, so spaces in it stay a single
                 // argument.
                 program.StartInfo.ArgumentList.Add(exportFile);
-                startProgram = program.Start();
+                started = program.Start();
             }
             catch (Exception e)
             {
                 logger.LogError(e, "Failed to start {modPath}", this.startProgram);
-                startProgram = false;
+                started = false;
             }
 
             // Start() returns false when no new process was started, as when an existing one is
             // reused. That case is reported as failure too.
-            if (startProgram)
+            if (started)
             {
                 return "launched";
             }

@@ -14,10 +14,10 @@ namespace Communicator.Models
         public string value = String.Empty;
 
         public LanguageModel(){}
-        public LanguageModel(string languageKey, string testKey, string value)
+        public LanguageModel(string languageKey, string textKey, string value)
         {
             this.languageKey = languageKey;
-            this.textKey = testKey;
+            this.textKey = textKey;
             this.value = value;
         }
     }

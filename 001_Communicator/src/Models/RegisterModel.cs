@@ -131,7 +131,7 @@ namespace Communicator.Models
             return registerModel.returnURL + "&register_result=" + NO_ERROR;
         }
 
-        internal string RetErrorResultURL(int states)
+        internal string GetErrorResultURL(int states)
         {
             return registerModel.returnURL + "&register_result=" + states;
         }

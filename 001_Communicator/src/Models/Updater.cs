@@ -78,8 +78,8 @@ namespace Communicator.Models
 
                 /* Checking if the update is a newer version the update version of the current application. */
                 string updateVersion = GetUpdateVersionNumber(updateExtractedFile);
-                UpdateConfiguration versionConfigration = new UpdateConfiguration();
-                versionConfigration.AddKey("VERSION", updateVersion);
+                UpdateConfiguration versionConfiguration = new UpdateConfiguration();
+                versionConfiguration.AddKey("VERSION", updateVersion);
                 if (updateVersion == VersionModel.getAppVersionNumber())
                 {
                     return;
@@ -113,7 +113,7 @@ namespace Communicator.Models
                     /* Deleting the file if the process is not started, and the released date, so the update is tried again. */
                     FileHelper.DeleteFile(tmpExtractedFile);
                     FileHelper.DeleteFile(tmpConfigurationFile);
-                    versionConfigration.AddKeys(new Dictionary<string, string> { { "RELEASED_DATE", string.Empty } });
+                    versionConfiguration.AddKeys(new Dictionary<string, string> { { "RELEASED_DATE", string.Empty } });
                     return;
                 }
                 Log.Information("Update successfull started!");
@@ -149,8 +149,8 @@ namespace Communicator.Models
             string updateCommunicatorFile = Path.Combine(updatePath, "ETLx86", "Communicator.dll");
             if (File.Exists(updateCommunicatorFile))
             {
-                FileVersionInfo FVI = FileVersionInfo.GetVersionInfo(updateCommunicatorFile);
-                versionNumber = FVI.FileVersion;
+                FileVersionInfo versionInfo = FileVersionInfo.GetVersionInfo(updateCommunicatorFile);
+                versionNumber = versionInfo.FileVersion;
             }
 
             /* Deleting the directory. */

@@ -37,11 +37,11 @@ namespace Communicator.Models
         public static readonly string[] ALLOWED_SPECIALPRINTER_NAME = new string[] { "printertype", "dpi", "port", "memory", "xstart", "startadj", "stopadj", "cutter", "paper", "contrast", "performance", "sleep", "length", "printertest", "rfid", "sdcompanyid", "freefont00", "freefont01", "freefont02", "freefont03", "freefont04", "freefont05", "freefont06", "freefont07", "freefont08", "freefont09", "orderprefix", "ordersuffix", "useTTF", "useRTF", "useDynamicCTR" };
         public static readonly string[] ALLOWED_CACHE_NAME = new string[] { "images", "maxsize", "maxtime", "boca", "bocamemory", "bocatime", "intermec", "intermecmemory", "intermectime" };
         /// <summary>
-        /// This list is never selected, because the "epson" case uses ALLOWED_ECPOS_NAME. That list
+        /// This list is never selected, because the "epson" case uses ALLOWED_ESCPOS_NAME. That list
         /// also accepts "dpi".
         /// </summary>
         public static readonly string[] ALLOWED_EPSON_NAME = new string[] { "port", "startadj", "stopadj" };
-        public static readonly string[] ALLOWED_ECPOS_NAME = new string[] { "port", "dpi", "startadj", "stopadj" };
+        public static readonly string[] ALLOWED_ESCPOS_NAME = new string[] { "port", "dpi", "startadj", "stopadj" };
         public static readonly string[] ALLOWED_CASHOPENER_NAME = new string[] { "type", "port" };
         public static readonly string[] ALLOWED_CASHDISPLAY_NAME = new string[] { "type", "port", "ankermode" };
         public static readonly string[] ALLOWED_TERMINAL_NAME = new string[] { "terminaltype" };
@@ -143,10 +143,10 @@ namespace Communicator.Models
                     names = ALLOWED_WINDOWS_NAME;
                     break;
                 case "epson":
-                    names = ALLOWED_ECPOS_NAME;
+                    names = ALLOWED_ESCPOS_NAME;
                     break;
                 case "escpos":
-                    names = ALLOWED_ECPOS_NAME;
+                    names = ALLOWED_ESCPOS_NAME;
                     break;
                 case "cashdisplay":
                     names = ALLOWED_CASHDISPLAY_NAME;

@@ -139,7 +139,7 @@ namespace Communicator.Models
         /// <returns>
         /// The application version string.
         /// </returns>
-        public static string getUIVerisonString()
+        public static string getUIVersionString()
         {
             return (VersionModel.APP_VERSION_SUFFIX != string.Empty ? VersionModel.APP_VERSION_SUFFIX : string.Empty) + getAppVersionString() + " (c) 2008 - " + DateTimeHelper.GetCurrentYear();
         }

@@ -56,13 +56,13 @@ namespace Communicator.Models
             }
 
             ModulesDB moduleDB = new ModulesDB();
-            ModulesModel? modelModel = moduleDB.GetModuleByAction(requestModel.action);
-            if (modelModel == null)
+            ModulesModel? moduleModel = moduleDB.GetModuleByAction(requestModel.action);
+            if (moduleModel == null)
             {
                 return;
             }
 
-            if (modelModel.IsRunning())
+            if (moduleModel.IsRunning())
             {
                 return;
             }
