@@ -16,8 +16,7 @@ namespace Communicator.Database
         /// </summary>
         public ISectionModel? Get(string key)
         {
-            var model = GetModelBySectionAndName("cache", key);
-            return model;
+            return GetModelBySectionAndName("cache", key);
         }
     }
 }

@@ -32,8 +32,7 @@ namespace Communicator.Helper
             {
                 return input;
             }
-            string date = DateTime.ParseExact(input, format, CultureInfo.InvariantCulture).ToString();
-            return date;
+            return DateTime.ParseExact(input, format, CultureInfo.InvariantCulture).ToString();
         }
 
         /// <summary>
@@ -45,10 +44,7 @@ namespace Communicator.Helper
         /// </returns>
         public static string GetSevenDaysBefore()
         {
-            DateTime now = DateTime.Now;
-            DateTime sevenDaysBefore = now.AddDays(-7);
-            string date = sevenDaysBefore.ToString(format);
-            return date;
+            return DateTime.Now.AddDays(-7).ToString(format);
         }
 
         /// <summary>
@@ -59,9 +55,7 @@ namespace Communicator.Helper
         /// </returns>
         public static string GetDateTimeString()
         {
-            DateTime now = DateTime.Now;
-            string date = now.ToString(format);
-            return date;
+            return DateTime.Now.ToString(format);
         }
     }
 }

@@ -116,7 +116,7 @@ namespace Communicator.Helper
             catch (Exception e)
             {
                 /* Logging the error and stopping the application. */
-                Log.Error("Error while writing ini configuration file " + iniFile + " " + e.Message.ToString());
+                Log.Error("Error while writing ini configuration file " + iniFile + " " + e.Message);
                 RuntimeHelper.StopApplication();
             }
         }
@@ -172,10 +172,6 @@ namespace Communicator.Helper
                 if (exportSecure && ISectionModel.SECURE_FIELDS.Contains(item.GetName()))
                 {
                     tmpValue = SecurityHelper.EncryptString(item.GetValue());
-                }
-                else
-                {
-                    tmpValue = item.GetValue();
                 }
                 content.Append(item.GetName());
                 content.Append("=");
@@ -249,7 +245,7 @@ namespace Communicator.Helper
             var tmp = new StringBuilder();
             for (int i = 0; i < data.Length; i++)
             {
-                int val = (int)data[i];
+                int val = data[i];
                 int hundreds = val / 100;
                 val -= (hundreds * 100);
                 int tens = val / 10;

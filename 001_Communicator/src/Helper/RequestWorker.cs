@@ -115,18 +115,8 @@ namespace Communicator.Helper
         /// </summary>
         public static RequestModel? GetFirstBlockedRequest()
         {
-            RequestModel? result = null;
-
             RequestDB requestDB = new RequestDB();
-            result = requestDB.GetFirstWorkingRequest();
-
-            if(result != null)
-            {
-                var moduleDB = new ModulesDB();
-                var module = moduleDB.GetModuleByAction(result.action);
-            }
- 
-            return result;
+            return requestDB.GetFirstWorkingRequest();
         }
     }
 }

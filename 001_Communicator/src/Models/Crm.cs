@@ -151,9 +151,7 @@ namespace Communicator.Models
             }
 
             // Read errors here are not caught, so they propagate out of StartModul.
-            string fileContent = File.ReadAllText(layoutFileInfo.FullName);
-
-            return fileContent;
+            return File.ReadAllText(layoutFileInfo.FullName);
         }
     }
 }

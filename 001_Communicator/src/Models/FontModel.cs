@@ -57,7 +57,6 @@ namespace Communicator.Models
             if (null != fontKey && this.fonts.TryGetValue(fontKey, out result))
             {
                 // split value of fontfile and tid
-                result = this.fonts[fontKey];
                 string[] parts = result.Split('|');
                 result = parts[0];
             }
@@ -73,7 +72,6 @@ namespace Communicator.Models
             string result = null;
             if (null != key && this.fonts.TryGetValue(key, out result))
             {
-                result = this.fonts[key];
                 if (result != string.Empty)
                 {
                     // split value of fontfile and tid

@@ -17,7 +17,7 @@ namespace Communicator.Models
         /// </summary>
         public bool IsRunning()
         {
-            return ((prozessID > 0) || (timeStamp != "")) ? true : false;
+            return (prozessID > 0) || (timeStamp != "");
         }
 
         public string name = string.Empty;

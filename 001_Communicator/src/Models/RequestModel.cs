@@ -118,8 +118,7 @@ namespace Communicator.Models
                         int returnIndex = tmp.IndexOf("\r\n");
                         if (returnIndex != -1)
                         {
-                            string resultValue = tmp.Substring(0, returnIndex);
-                            return resultValue;
+                            return tmp.Substring(0, returnIndex);
                         }
                     }
                 }

@@ -107,7 +107,7 @@ namespace Communicator.Models
             postData += "&FILE_NAME=" + Uri.EscapeDataString(fileName);
 
             // Create a byte array of the data we want to send
-            byte[] byteData = UTF8Encoding.ASCII.GetBytes(postData);
+            byte[] byteData = Encoding.ASCII.GetBytes(postData);
 
             // make Web Get Request
             HttpWebRequest http = (HttpWebRequest)WebRequest.Create(uri);

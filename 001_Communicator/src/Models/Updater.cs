@@ -220,7 +220,6 @@ namespace Communicator.Models
             string updateServer = config.GetKey("UPDATE_SERVER");
             string secret = SecurityHelper.DecryptString(config.GetKey("SECRET"));
             string formID = config.GetKey("FORM_ID");
-            string releasedDate = config.GetKey("RELEASED_DATE");
 
             if (updateServer == string.Empty || secret == string.Empty || formID == string.Empty)
             {
@@ -369,7 +368,7 @@ namespace Communicator.Models
                 {
                     byte[] data = Convert.FromBase64String(responsePayloadUpdateFile);
                     tmpDownLoadFile = Path.GetTempFileName();
-                    System.IO.File.WriteAllBytes(tmpDownLoadFile, data);
+                    File.WriteAllBytes(tmpDownLoadFile, data);
                 }
                 catch (Exception)
                 {

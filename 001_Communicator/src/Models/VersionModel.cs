@@ -57,7 +57,7 @@ namespace Communicator.Models
         /// </returns>
         public static string getSuffixString()
         {
-            return (VersionModel.APP_VERSION_SUFFIX != string.Empty ? VersionModel.APP_VERSION_SUFFIX : string.Empty) + "  ";
+            return VersionModel.APP_VERSION_SUFFIX + "  ";
         }
 
         /// <summary>
@@ -100,7 +100,7 @@ namespace Communicator.Models
             appVersion.Append(".");
             appVersion.Append(VersionModel.APP_VERSION_REVISION);
             appVersion.Append(".");
-            appVersion.Append("0");
+            appVersion.Append(VersionModel.APP_VERSION_BUILD);
             return appVersion.ToString();
         }
         /// <summary>
@@ -141,7 +141,7 @@ namespace Communicator.Models
         /// </returns>
         public static string getUIVersionString()
         {
-            return (VersionModel.APP_VERSION_SUFFIX != string.Empty ? VersionModel.APP_VERSION_SUFFIX : string.Empty) + getAppVersionString() + " (c) 2008 - " + DateTimeHelper.GetCurrentYear();
+            return VersionModel.APP_VERSION_SUFFIX + getAppVersionString() + " (c) 2008 - " + DateTimeHelper.GetCurrentYear();
         }
     }
 }

@@ -23,7 +23,7 @@ namespace Communicator.Models
             timer.Elapsed += OnTimedEvent;
             timer.AutoReset = true;
             timer.Enabled = true;
-            this.logger = logger; ;
+            this.logger = logger;
         }
 
         /// <summary>
