@@ -202,7 +202,7 @@ Public Class BexExcelPrecDll
                 ' DeleteFile clears it. The counter starts at 0 and increments on collisions, e.g.
                 ' SAPBEXPREC<guid>_0.xls, then _1. Changing Extension after a name is cached has
                 ' no effect on it.
-                pFileName = "SAPBEXPREC" & BExGUID.GetGuid25() & "_" & liCount & "." & Extension
+                pFileName = BExPrecInstConst.cFileNamePrefix & BExGUID.GetGuid25() & "_" & liCount & "." & Extension
                 pPath = BExFileUtilities.Workbooks & "\"
                 liCount += 1
             Loop While IO.File.Exists(pPath & pFileName)
@@ -344,9 +344,9 @@ Public Class BexExcelPrecDll
         ' Get PID
         If pOldWorkbook Then
             ' The PID is kept so that KillProc can close this specific Excel instance.
-            pPid = CInt(CLng(ExcelApp.Run(cSAPBEXp & "!GetPid")))
+            pPid = CInt(CLng(ExcelApp.Run(BExPrecInstConst.cMacroGetPid)))
         Else
-            pPid = CInt(CLng(ExcelApp.Run("BExAnalyzer.xla" & "!GetPid")))
+            pPid = CInt(CLng(ExcelApp.Run(BExPrecInstConst.cNewMacroGetPid)))
         End If
 
         BExTrace.WriteLine("PID of Excel process: """ & pPid & """")
@@ -354,10 +354,10 @@ Public Class BexExcelPrecDll
         If iWithConnection Then
             ' Performing Connect.
             If pOldWorkbook Then
-                liStart = ExcelApp.Run(cSAPBEXp & "!SAPBEX0serverLaunch", iSysno, iUser, iGWService, IGWHost, iSessionid)
+                liStart = ExcelApp.Run(BExPrecInstConst.cMacroConnection, iSysno, iUser, iGWService, IGWHost, iSessionid)
             Else
                 eMessage = "Message: "
-                liStart = ExcelApp.Run("BExAnalyzer.xla" & "!SAPBEX0serverLaunch", iSysno, iUser, iGWService, IGWHost, iSessionid, eMessage)
+                liStart = ExcelApp.Run(BExPrecInstConst.cNewMacroConnection, iSysno, iUser, iGWService, IGWHost, iSessionid, eMessage)
             End If
 
 
@@ -495,7 +495,7 @@ Public Class BexExcelPrecDll
                     BExTrace.WriteLine(ex)
                     Return False
                 End Try
-                ExcelApp.Run(cSAPBEXp & "!SAPBEXConnected", lbConnect)
+                ExcelApp.Run(BExPrecInstConst.cMacroConnected, lbConnect)
             Else
                 Try
                     If (ExcelApp.workbooks(cBExAnalyzer)) Is Nothing Then
@@ -505,7 +505,7 @@ Public Class BexExcelPrecDll
                     BExTrace.WriteLine(ex)
                     Return False
                 End Try
-                lbConnect = CBool(ExcelApp.Run("BExAnalyzer.xla" & "!isConnected"))
+                lbConnect = CBool(ExcelApp.Run(BExPrecInstConst.cNewMacroConnected))
             End If
             Return lbConnect
         End If
@@ -647,7 +647,7 @@ Public Class BexExcelPrecDll
                 For liIndex = 1 To 5
                     Try
                         BExTrace.WriteLine("Calling refresh sapbexp.xla!SAPBEXrefresh")
-                        liRC = ExcelApp.Run("sapbexp.xla!SAPBEXrefresh", True, Nothing, True, iVariant, lsTrace)
+                        liRC = ExcelApp.Run(BExPrecInstConst.cMacroRefresh, True, Nothing, True, iVariant, lsTrace)
                         Exit For
                     Catch ex As System.Runtime.InteropServices.COMException
                         BExTrace.WriteLine("Refresh sapbexp.xla!SAPBEXrefresh failed " & liIndex & " time(s).")
@@ -661,7 +661,7 @@ Public Class BexExcelPrecDll
                 For liIndex = 1 To 5
                     Try
                         BExTrace.WriteLine("Calling refresh BExAnalyzer.xla!MenuRefreshPrecalc")
-                        liRC = ExcelApp.Run("BExAnalyzer.xla!MenuRefreshPrecalc", iVarTable, FileName(), lsTrace, iVariant)
+                        liRC = ExcelApp.Run(BExPrecInstConst.cNewMacroRefresh, iVarTable, FileName(), lsTrace, iVariant)
                         Exit For
                     Catch ex As System.Runtime.InteropServices.COMException
                         BExTrace.WriteLine("Refresh BExAnalyzer.xla!MenuRefreshPrecalc failed " & liIndex & " time(s).")
@@ -692,7 +692,7 @@ Public Class BexExcelPrecDll
             End Try
 
             'close workbook
-            If Not pOldWorkbook Then ExcelApp.Run("BExAnalyzer.xla!LogOff")
+            If Not pOldWorkbook Then ExcelApp.Run(BExPrecInstConst.cNewMacroLogOff)
 
             ' Closing through automation does not run Auto_Close, so it is called explicitly, with
             ' events off.

@@ -48,7 +48,7 @@ Public Class BExFileUtilities
                 'Trusted location
                 BW = Environ(cFolderBW) + "\" + cFolderBW
             Else
-                BW = Environ("TEMP") + "\" + cFolderBW
+                BW = Environ(BExPrecInstConst.cTempPathVariable) + "\" + cFolderBW
             End If
         End Get
     End Property
@@ -144,7 +144,7 @@ Public Class BExFileUtilities
 
     Public Shared Sub WorkbookTrusted() ' get the value from the registry, must be set by BW extractor
         Dim lAppFolder As String
-        lAppFolder = "SAP.BusinessExplorer.Analyzer"
+        lAppFolder = BExPrecInstConst.cSapBExXLAName
         Try
             ' TRUST must equal "X" exactly. A missing key or value throws here, and the Catch
             ' then sets the flag to False.
