@@ -297,7 +297,6 @@ Public Class RfcFunctionMetaDataLookUp
       '****************   structure - RRX_S_W3QUERY end    ****************
 
       For Each method In GetType(BExPreCalcRFCServerImpl).GetMethods()
-         Dim methodinfo = method.GetMethodFromHandle(method.MethodHandle)
          ' Inherit is True, so an attribute on an overridden base method also counts.
          Dim functionAttribute = DirectCast(Attribute.GetCustomAttribute(method, GetType(RfcServerFunctionAttribute), True), RfcServerFunctionAttribute)
 

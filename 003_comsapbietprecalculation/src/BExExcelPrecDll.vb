@@ -344,9 +344,9 @@ Public Class BexExcelPrecDll
         ' Get PID
         If pOldWorkbook Then
             ' The PID is kept so that KillProc can close this specific Excel instance.
-            pPid = CInt(CLng(ExcelApp.Run(BExPrecInstConst.cMacroGetPid)))
+            pPid = CInt(ExcelApp.Run(BExPrecInstConst.cMacroGetPid))
         Else
-            pPid = CInt(CLng(ExcelApp.Run(BExPrecInstConst.cNewMacroGetPid)))
+            pPid = CInt(ExcelApp.Run(BExPrecInstConst.cNewMacroGetPid))
         End If
 
         BExTrace.WriteLine("PID of Excel process: """ & pPid & """")
@@ -593,7 +593,7 @@ Public Class BexExcelPrecDll
 
     Private Function StartCalc(ByRef eException As Exception, ByRef eTrace As String, iVariant As String, Optional iVarTable As DataTable = Nothing) As Boolean
         Dim liRC As Short
-        Dim lsTrace As String = New String("Trace: ")
+        Dim lsTrace As String = "Trace: "
         Try
 
             ' Setting Saved = True before closing stops save prompts from blocking the hidden
@@ -601,7 +601,6 @@ Public Class BexExcelPrecDll
             If Not (IsConnected()) Then
                 For Each laWorkbook In ExcelApp.workbooks
                     laWorkbook.saved = True
-                    Dim laName As String = laWorkbook.name
                     laWorkbook.close()
                 Next
                 ExcelApp.Quit()
@@ -638,7 +637,7 @@ Public Class BexExcelPrecDll
             If pOldWorkbook = True Then
                 ' Refreshing - // fails => reruns ( 5 times ) on COMExceptions
                 Dim liIndex As Integer
-                Dim laTempVariant As String = New String("")
+                Dim laTempVariant As String = ""
                 PrepareVariables(iVarTable, laTempVariant)
                 BExTrace.WriteLine("PrepareVariables called.")
                 ' Only COMException is retried, up to 5 times with a 5 s pause. If all attempts

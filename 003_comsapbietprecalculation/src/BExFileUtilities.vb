@@ -143,12 +143,10 @@ Public Class BExFileUtilities
     End Sub
 
     Public Shared Sub WorkbookTrusted() ' get the value from the registry, must be set by BW extractor
-        Dim lAppFolder As String
-        lAppFolder = BExPrecInstConst.cSapBExXLAName
         Try
             ' TRUST must equal "X" exactly. A missing key or value throws here, and the Catch
             ' then sets the flag to False.
-            psWorkbooktrusted = Registry.ClassesRoot.OpenSubKey(lAppFolder + "\ANA_TRUST_XL2010").GetValue("TRUST").Equals("X")
+            psWorkbooktrusted = Registry.ClassesRoot.OpenSubKey(BExPrecInstConst.cSapBExXLAName + "\ANA_TRUST_XL2010").GetValue("TRUST").Equals("X")
         Catch ex As Exception
             psWorkbooktrusted = False
         End Try

@@ -33,7 +33,7 @@ Public Class BExPrecServiceChecker
     ''' False.
     ''' </summary>
     Private Shared Function CheckServiceStopped(ByVal iServiceName As String) As Boolean
-        If CObj(New ServiceController(iServiceName)).Status = ServiceControllerStatus.Stopped Then
+        If New ServiceController(iServiceName).Status = ServiceControllerStatus.Stopped Then
             Return True
         End If
     End Function

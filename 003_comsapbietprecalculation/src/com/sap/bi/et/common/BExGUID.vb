@@ -1,7 +1,7 @@
 Namespace com.sap.bi.et.common
     Public Class BExGUID
 
-#Region "ClassMemeberVars"
+#Region "ClassMemberVars"
         Private Shared psInit As Boolean
         Private Shared psBasis As Integer
         Private Shared psIdLen As Integer
@@ -23,11 +23,9 @@ Namespace com.sap.bi.et.common
             Const lenResult As Integer = 25
             Dim ui, iX, modulus As Integer
             Dim dividend, quotient As Long
-            Dim abGuid As Byte() = New Byte(16) {}
+            Dim abGuid As Byte() = iGuid.ToByteArray()
             Dim aulGuid As Long() = New Long(8) {}
             Dim result As String = ""
-
-            abGuid = iGuid.ToByteArray()
 
             'combine the 8 byte pairs of the GUID into
             'unsigned longs (no overflow possible)
